@@ -119,11 +119,16 @@
         Dim ms As New System.IO.MemoryStream
 
         Dim bft As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
-        Dim f As New ElevationFeature
+        Dim f As Feature
 
-        bft.Serialize(ms, f)
+        specialPaths.Clear()
+        fillSpecialPaths()
+        bft.Serialize(ms, Me)
+        specialPaths.Clear()
         ms.Position = 0
-        Return bft.Deserialize(ms)
+        f = bft.Deserialize(ms)
+        f.fillGraphPaths()
+        Return f
     End Function
 End Class
 

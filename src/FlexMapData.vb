@@ -34,7 +34,7 @@ Public Class FlexMapData
             sbout.Append(Me.x.ToString & " ")
             sbout.Append(Me.y.ToString & " ")
             sbout.Append(Me.foreColor.R.ToString & " " & Me.foreColor.G.ToString & " " & Me.foreColor.B.ToString & " ")
-            sbout.Append(Me.boundingBox.ToString & " ")
+            sbout.Append(Me.boundingBox.ToString.ToLower & " ")
             sbout.Append(Me.backgroundColor.R.ToString & " " & Me.backgroundColor.G.ToString & " " & Me.backgroundColor.B.ToString)
             Return sbout.ToString
         End Function
@@ -681,6 +681,7 @@ Public Class FlexMapData
         derp.AddLine(CType(Me.Width, Int32), 0, CType(Me.Width, Int32), CType(Me.Height, Int32))
         derp.AddLine(0, CType(Me.Height, Int32), 0, 0)
         derp.CloseFigure()
+        If Me.Features.Count = 0 Then Me.Features.Add(New Feature(New Bitmap(16, 16)))
         Dim baseFeature As Feature = CType(Me.Features(0), Feature)
         baseFeature.graphPaths.Add(derp)
 

@@ -3,7 +3,7 @@
 ''' </summary>
 <Serializable()> Public Class Road
 
-    Private m_code As Char
+    Private m_code As Char = "u"c
     Private m_x1 As Single
     Private m_y1 As Single
     Private m_x2 As Single
@@ -24,7 +24,7 @@
             m_RoadType = value
 
             ' Code changes only here. Other RoadType values keep the previous code, and before any
-            ' assignment Code is ChrW(0).
+            ' assignment Code is "u", the code of the default Unimproved type.
             Select Case m_RoadType
                 Case FlexMapData.RoadType.Unimproved
                     m_code = "u"c
