@@ -319,6 +319,7 @@ Public Class FlexMapData
                     Dim movementCost As Integer = 0
                     Dim movementtype As Integer = 0
                     For movementtype = 0 To 10
+                        If MovementAllowed(p, CShort(movementtype)) Then movementCost += CInt(Math.Pow(2, movementtype))
                     Next
                     result = result.Append(movementCost.ToString & " ")
                 Next
@@ -443,6 +444,7 @@ Public Class FlexMapData
                                     End If
                                 End If
                             Next
+                            Return movesAllowed
                         End If
                     Next
                 End If
@@ -831,7 +833,7 @@ Public Class FlexMapData
         Next
     End Sub
 
-    Public Sub MoveClassLOSAndDefenseAtCoord(ByVal pnt As Point, ByRef moveType As Int16, ByVal MoveModifier As Single, ByRef def As Int16, ByRef los As Single)
+    Public Sub MoveClassLOSAndDefenseAtCoord(ByVal pnt As Point, ByRef moveType As Int16, ByRef MoveModifier As Single, ByRef def As Int16, ByRef los As Single)
         Dim baseLOS As Int16
         '   Cycle the feature layers from highest to lowest
         Dim foundCoveringTerrain As Boolean = False
@@ -945,8 +947,9 @@ Public Class FlexMapData
             Return 10000
         End If
 
-        If Me.FeatureRegs Is Nothing Then
+        If Me.bFeatureregionsInitialized = False Then
             PopulateFeatureRegions()
+            Me.bFeatureregionsInitialized = True
         End If
         '   Cycle through the features defined in FeatureReg, a class that combines .feature and a collection of .region
         For Each fReg As FeatureRegions In Me.FeatureRegs
@@ -975,7 +978,14 @@ Public Class FlexMapData
     End Function
 
     Public Function LOSCost(ByVal pnt1 As Point, ByVal pnt2 As Point) As Int64
-
+        Dim total As Single = 0
+        Dim location As New PointF(pnt1.X, pnt1.Y)
+        Dim oVector As New SMVector
+        Do While XYDistance(location.X, pnt2.X, location.Y, pnt2.Y) > 5                '   walks the line as MovementFromAToBAllowed does
+            location = oVector.GeneratePtOnVector(location, New PointF(pnt2.X, pnt2.Y), 3)
+            total += LOSCost(New Point(CType(location.X, Int32), CType(location.Y, Int32)))
+        Loop
+        Return CLng(Math.Round(total))
     End Function
 
 
