@@ -106,8 +106,8 @@ Public Class FlexMapData
     Private Const MAXMAPSIZE As Integer = 1600
     Private Const MINMAPSIZE As Integer = 100
 
-    Public Event RenderRequest()
-    Public Event RenderComplete()
+    <NonSerialized()> Public Event RenderRequest()
+    <NonSerialized()> Public Event RenderComplete()
 
 
     Public MapName As String = "defmap"

@@ -40,6 +40,9 @@ Public Class MapTests
         map.Roads.Add(road)
         map.MapScale = New FMPScale With {.PixelCount = 100, .MilesPerPixelCount = 4}
         map.unitName = "Km"
+        ' An editor listening for renders can still save.
+        Dim rendered As New List(Of String)
+        AddHandler map.RenderComplete, Sub() rendered.Add(path)
         map.SaveMap(path)
 
         Dim opened As FlexMapData = map.OpenMap(path, False)
