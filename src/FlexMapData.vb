@@ -577,6 +577,7 @@ Public Class FlexMapData
     Public Function OpenMap(ByVal filePath As String, Optional ByVal Editable As Boolean = True) As FlexMapData
         Dim fs As New System.IO.FileStream(filePath, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite) 
         Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+        bf.Binder = New MapFileBinder
         Dim newMapVersion As FlexMapData = New FlexMapData
 
         Try
@@ -588,9 +589,11 @@ Public Class FlexMapData
         Catch ex As System.Runtime.Serialization.SerializationException
             fs.Close()
             Dim oldFormatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            oldFormatter.Binder = New MapFileBinder
             Dim gs As New System.IO.FileStream(filePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
             Dim oldMapVersion = oldFormatter.Deserialize(gs)
             gs.Close()
+            newMapVersion = CType(oldMapVersion, FlexMapData)
         Catch ex As Exception
             Throw (ex)
         End Try

@@ -61,6 +61,13 @@ Public Class MapTests
         opened.Width = 800
         opened.ResizeBaseFeature()
         Assert.Equal(New RectangleF(0, 0, 600, 600), Bounds(opened.Features(0)))
+
+        ' A file holding a type that no map holds is refused before that type is built.
+        map.Labels.Add(New NotAMapPart)
+        map.SaveMap(path)
+        NotAMapPart.Built = False
+        Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() map.OpenMap(path))
+        Assert.False(NotAMapPart.Built)
     End Sub
 
     <Fact>
@@ -158,4 +165,13 @@ Public Class MapTests
         Assert.Contains("Stack: ", text)
     End Sub
 
+End Class
+
+' A serializable type of no map's, which tells when a reader has built it.
+<Serializable()> Public Class NotAMapPart
+    Public Shared Built As Boolean
+
+    <Runtime.Serialization.OnDeserialized()> Private Sub Deserialized(context As Runtime.Serialization.StreamingContext)
+        Built = True
+    End Sub
 End Class
