@@ -12,8 +12,6 @@ Module fmpUnexpectedExceptionHandler
     Friend Sub HandleException(ByVal strModule As String, ByVal e As Exception)
         Dim sw As StreamWriter
 
-        ' There is no Catch, so a failure to write the log reaches the caller and the message box
-        ' is skipped.
         Try
             Dim strMsg As String = _
                     "Timestamp: " & Now() & vbCrLf & _
@@ -25,17 +23,22 @@ Module fmpUnexpectedExceptionHandler
                         "Version " & exeVersion.Major & "." & _
                         exeVersion.Minor & "." & Format(exeVersion.Revision, "0000")
             exeVersion = Nothing
-            ' True appends to the log, and the file is created if it is missing.
-            sw = New StreamWriter(g_ExceptionLogFileName, True)
-            ' Only the log gets the stack trace; the dialog shows strMsg alone.
-            Dim strEx As String = strMsg & "Stack: " & e.StackTrace & vbCrLf
-            sw.WriteLine(strEx)
-            sw.Flush()
-            sw.Close()
+            ' A log that can't be written is passed over, so the message box still shows the error.
+            Try
+                ' True appends to the log, and the file is created if it is missing.
+                sw = New StreamWriter(g_ExceptionLogFileName, True)
+                ' Only the log gets the stack trace; the dialog shows strMsg alone.
+                Dim strEx As String = strMsg & "Stack: " & e.StackTrace & vbCrLf
+                sw.WriteLine(strEx)
+                sw.Flush()
+                sw.Close()
+            Catch
+            End Try
             System.Windows.Forms.MessageBox.Show(strMsg, strTitle, _
                     System.Windows.Forms.MessageBoxButtons.OK, _
                     System.Windows.Forms.MessageBoxIcon.Warning)
         Finally
+            If sw IsNot Nothing Then sw.Close()
         End Try
     End Sub
 
@@ -51,6 +54,8 @@ Module fmpUnexpectedExceptionHandler
             sw.Flush()
             sw.Close()
         Catch
+        Finally
+            If sw IsNot Nothing Then sw.Close()
         End Try
     End Sub
 

@@ -163,6 +163,18 @@ Public Class MapTests
         Dim text As String = File.ReadAllText(log)
         Assert.Contains("Module: FlexMapData.Render", text)
         Assert.Contains("Stack: ", text)
+
+        ' A log that can't be written still leaves the box to show the error, and nothing is thrown.
+        File.Delete(log)
+        Directory.CreateDirectory(log)
+        Try
+            titles = WithDialogs(
+                Sub() map.Render(Graphics.FromImage(New Bitmap(600, 600)), New RectangleF(0, 0, 600, 600), HardRender:=False),
+                AddressOf PressButton)
+        Finally
+            Directory.Delete(log)
+        End Try
+        Assert.StartsWith("Unexpected Exception.", Assert.Single(titles))
     End Sub
 
 End Class
