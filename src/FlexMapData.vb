@@ -59,7 +59,7 @@ Public Class FlexMapData
                 End If
                 Me.backgroundColor = Color.FromArgb(CInt(values(8)), CInt(values(9)), CInt(values(10)))
             Catch ex As Exception
-
+                fmpUnexpectedExceptionHandler.HandleException("FlexMapData.MapLabel.FromString", ex)
             End Try
         End Sub
     End Class
@@ -186,7 +186,7 @@ Public Class FlexMapData
             For layer As Integer = Me.Features.Count - 1 To 0 Step -1
                 Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
                 Dim i As Integer
-                For i = 0 To thisFeature.graphPaths.Count
+                For i = 0 To thisFeature.graphPaths.Count - 1
                     If thisFeature.graphPaths.Count > 0 Then
                         Dim reg As New Region
                         Try
@@ -230,7 +230,7 @@ Public Class FlexMapData
             For layer As Integer = Me.Features.Count - 1 To 0 Step -1
                 Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
                 Dim i As Integer
-                For i = 0 To thisFeature.graphPaths.Count
+                For i = 0 To thisFeature.graphPaths.Count - 1
                     Dim reg As New Region
                     Try
                         reg.Intersect(thisFeature.graphPaths(i))
@@ -811,7 +811,7 @@ Public Class FlexMapData
             Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
             '   loop through the graphpath of .paths() for each feature.  
             '   
-            For i As Int32 = 0 To thisFeature.graphPaths.Count
+            For i As Int32 = 0 To thisFeature.graphPaths.Count - 1
 
                 '   thisReg should be cleared after each pass
                 Dim thisReg As New Region
@@ -844,7 +844,7 @@ Public Class FlexMapData
             Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
             '   loop through the graphpath of .paths() for each feature.  
             '   
-            For j As Int32 = 0 To thisFeature.graphPaths.Count
+            For j As Int32 = 0 To thisFeature.graphPaths.Count - 1
 
                 '   thisReg should be cleared after each pass
                 Dim thisReg As New Region
@@ -904,7 +904,7 @@ Public Class FlexMapData
         For layer As Int32 = Me.Features.Count - 1 To 0 Step -1
             Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
             '   loop through the graphpath of .paths() for each feature.
-            For j As Int32 = 0 To thisFeature.graphPaths.Count
+            For j As Int32 = 0 To thisFeature.graphPaths.Count - 1
 
                 '   thisReg should be cleared after each pass
                 Dim thisReg As New Region
