@@ -28,6 +28,8 @@ Public Class DXFPoints
         p.Color = Color.Salmon
 
         g.DrawPath(p, pth)
+        p.Dispose()
+        pth.Dispose()
         g.Dispose()
     End Sub
 
@@ -53,6 +55,8 @@ Public Class DXFPoints
         Dim p As New Pen(Color.Blue, 1)
         p.Color = Color.Blue
         g.DrawPath(p, pth)
+        p.Dispose()
+        pth.Dispose()
 
         g.Dispose()
     End Sub

@@ -167,6 +167,7 @@ End Class
         Dim f As Graphics = Graphics.FromImage(texture)
 
         f.FillRectangle(Brushes.Brown, New RectangleF(0, 0, 4, 4))
+        f.Dispose()
 
 
     End Sub
@@ -188,6 +189,7 @@ End Class
         Dim f As Graphics = Graphics.FromImage(texture)
 
         f.FillRectangle(Brushes.Brown, New RectangleF(0, 0, 4, 4))
+        f.Dispose()
 
     End Sub
 

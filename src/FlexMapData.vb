@@ -569,9 +569,12 @@ Public Class FlexMapData
             resultBuilder.Append(" " & r.Code & " " & r.X1 & " " & r.Y1 & " " & r.X2 & " " & r.Y2)
         Next
         Me.ExtendedProperties = Me.ExtendedProperties & resultBuilder.ToString
-        fmd2 = Me.clone
-        bf.Serialize(fs, fmd2)
-        fs.Close()
+        Try
+            fmd2 = Me.clone
+            bf.Serialize(fs, fmd2)
+        Finally
+            fs.Close()
+        End Try
     End Sub
 
     Public Function OpenMap(ByVal filePath As String, Optional ByVal Editable As Boolean = True) As FlexMapData
@@ -710,6 +713,7 @@ Public Class FlexMapData
             Dim gridReg As New Region(grid)
 
             grender.SetClip(gridReg, CombineMode.Intersect)
+            gridReg.Dispose()
             grender.Clear(Color.Black)
 
             '   If scaling is involved, scale the render zone
@@ -770,8 +774,10 @@ Public Class FlexMapData
                         edgePen.Width = 3
                         grender.DrawRectangle(edgePen, baseRect)
                         BaseGraphic.DrawRectangle(edgePen, baseRect)
+                        edgePen.Dispose()
                     End If
                 End If
+                BaseGraphic.Dispose()
             Else
                 grender.DrawImage(Me.BaseBMP, New Point(0, 0))
             End If
