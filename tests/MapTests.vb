@@ -155,9 +155,8 @@ Public Class MapTests
         Dim log As String = AppDomain.CurrentDomain.BaseDirectory & "FMPLibA.log"
         If File.Exists(log) Then File.Delete(log)
         Dim map As FlexMapData = SampleMap()
-        Dim titles As List(Of String) = WithDialogs(
-            Sub() map.Render(Graphics.FromImage(New Bitmap(600, 600)), New RectangleF(0, 0, 600, 600), HardRender:=False),
-            AddressOf PressButton)
+        Dim softRender As Action = Sub() map.Render(Graphics.FromImage(New Bitmap(600, 600)), New RectangleF(0, 0, 600, 600), HardRender:=False)
+        Dim titles As List(Of String) = WithDialogs(softRender, AddressOf PressButton)
 
         Assert.StartsWith("Unexpected Exception.", Assert.Single(titles))
         Dim text As String = File.ReadAllText(log)
@@ -168,9 +167,7 @@ Public Class MapTests
         File.Delete(log)
         Directory.CreateDirectory(log)
         Try
-            titles = WithDialogs(
-                Sub() map.Render(Graphics.FromImage(New Bitmap(600, 600)), New RectangleF(0, 0, 600, 600), HardRender:=False),
-                AddressOf PressButton)
+            titles = WithDialogs(softRender, AddressOf PressButton)
         Finally
             Directory.Delete(log)
         End Try
