@@ -164,10 +164,10 @@ End Class
     Private Sub BuildTexture()
         texture = New Bitmap(4, 4)
 
-        Dim f As Graphics = Graphics.FromImage(texture)
+        Dim g As Graphics = Graphics.FromImage(texture)
 
-        f.FillRectangle(Brushes.Brown, New RectangleF(0, 0, 4, 4))
-        f.Dispose()
+        g.FillRectangle(Brushes.Brown, New RectangleF(0, 0, 4, 4))
+        g.Dispose()
 
 
     End Sub
@@ -186,10 +186,10 @@ End Class
     Private Sub BuildTexture()
         texture = New Bitmap(4, 4)
 
-        Dim f As Graphics = Graphics.FromImage(texture)
+        Dim g As Graphics = Graphics.FromImage(texture)
 
-        f.FillRectangle(Brushes.Brown, New RectangleF(0, 0, 4, 4))
-        f.Dispose()
+        g.FillRectangle(Brushes.Brown, New RectangleF(0, 0, 4, 4))
+        g.Dispose()
 
     End Sub
 

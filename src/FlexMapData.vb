@@ -267,24 +267,24 @@ Public Class FlexMapData
         Dim originStart As Long
         Dim originEnd As Long
         Dim totalSamples As Integer = CInt((Me.Width / sampleSize) * (Me.Height / sampleSize))
-        Dim FeatureRegions As New FeaturesWithRegions
+        Dim allFeatureRegions As New FeaturesWithRegions
         Dim FeatRegions As FeatureRegions
-        Dim f As Region
+        Dim reg As Region
         originStart = Now.Ticks
         '   Finds all of the features on the map, and converts the graphpaths we use to define feature regions to region objects
-        For Me_int As Integer = Me.Features.Count - 1 To 0 Step -1
-            thisFeature = CType(Me.Features(Me_int), Feature)
+        For layer As Integer = Me.Features.Count - 1 To 0 Step -1
+            thisFeature = CType(Me.Features(layer), Feature)
             FeatRegions = New FeatureRegions
 
             FeatRegions.ParentFeature = thisFeature
 
             For j As Integer = 0 To thisFeature.graphPaths.Count - 1
-                f = New Region
-                f.Intersect(thisFeature.graphPaths(j))
-                FeatRegions.Add(f)
+                reg = New Region
+                reg.Intersect(thisFeature.graphPaths(j))
+                FeatRegions.Add(reg)
             Next
 
-            FeatureRegions.Add(FeatRegions)
+            allFeatureRegions.Add(FeatRegions)
         Next
 
         Dim movementCost As Integer
@@ -294,7 +294,7 @@ Public Class FlexMapData
                 p.X = mx * sampleSize
                 p.Y = my * sampleSize
                 movementCost = 0
-                movementCost = CInt(MovementAllowed(p, 0, FeatureRegions))
+                movementCost = CInt(MovementAllowed(p, 0, allFeatureRegions))
                 result = result.Append(movementCost.ToString & " ")
             Next
         Next
@@ -369,10 +369,10 @@ Public Class FlexMapData
                 If Not thisFeature.isCoveringTerrain Then
                     Dim i As Int32
                     For i = 0 To thisFeature.graphPaths.Count - 1
-                        Dim l As New Region
+                        Dim reg As New Region
                         Try
-                            l.Intersect(thisFeature.graphPaths(i))
-                            If l.IsVisible(CType(location.X, Single), CType(location.Y, Single)) Then
+                            reg.Intersect(thisFeature.graphPaths(i))
+                            If reg.IsVisible(CType(location.X, Single), CType(location.Y, Single)) Then
                                 Dim moveClass As Int32 = thisFeature.moveClass
                                 If Me.MovementValues(moveClass, CType(MoveType, Int32)) <> IMPASSABLEVALUE Then
                                     Return True                                                         '   If the respective value in the MovementValues array is  "impassable value" the movement isn't allowed
@@ -400,11 +400,11 @@ Public Class FlexMapData
         Dim bridgeStatus As BridgeType = Me.LocationBridged(location)
         Dim movesAllowed As Int32
         '   New method implemented here
-        For Each thing As FeatureRegions In featses
-            If Not thing.ParentFeature.isCoveringTerrain Then
-                For Each obj As Drawing.Region In thing
-                    If obj.IsVisible(location) Then
-                        Dim moveClass As Int32 = thing.ParentFeature.moveClass
+        For Each featRegions As FeatureRegions In featses
+            If Not featRegions.ParentFeature.isCoveringTerrain Then
+                For Each reg As Drawing.Region In featRegions
+                    If reg.IsVisible(location) Then
+                        Dim moveClass As Int32 = featRegions.ParentFeature.moveClass
                         For moveType = 0 To 10
                             If Me.MovementValues(moveClass, moveType) <> IMPASSABLEVALUE Then
                                 If moveType = 0 Then
@@ -431,9 +431,9 @@ Public Class FlexMapData
                 If Not thisFeature.isCoveringTerrain Then
                     Dim i As Int32
                     For i = 0 To thisFeature.graphPaths.Count - 1
-                        Dim l As New Region
-                        l.Intersect(thisFeature.graphPaths(i))
-                        If l.IsVisible(CType(location.X, Single), CType(location.Y, Single)) Then
+                        Dim reg As New Region
+                        reg.Intersect(thisFeature.graphPaths(i))
+                        If reg.IsVisible(CType(location.X, Single), CType(location.Y, Single)) Then
                             Dim moveClass As Int32 = thisFeature.moveClass
                             For moveType As Int32 = 0 To 10
                                 If Me.MovementValues(moveClass, moveType) <> IMPASSABLEVALUE Then
@@ -488,14 +488,14 @@ Public Class FlexMapData
     Public Property MapScale() As FMPScale
         Get
             Dim wp As New WordParser(Me.ExtendedProperties)
-            Dim propertiesAAr As New ArrayList(2)
+            Dim properties As New ArrayList(2)
             Dim scale As New FMPScale()
             Dim str As String
             For Each str In wp
-                propertiesAAr.Add(str)
+                properties.Add(str)
             Next
-            scale.PixelCount = CInt(propertiesAAr(0))
-            scale.MilesPerPixelCount = CInt(propertiesAAr(1))
+            scale.PixelCount = CInt(properties(0))
+            scale.MilesPerPixelCount = CInt(properties(1))
             Return scale
         End Get
         Set(ByVal Value As FMPScale)
@@ -638,14 +638,14 @@ Public Class FlexMapData
         If Me.FeatureRegs Is Nothing Then
             Me.FeatureRegs = New FeaturesWithRegions
         End If
-        For Me_int As Integer = Me.Features.Count - 1 To 0 Step -1
-            Dim thisFeature As Feature = CType(Me.Features(Me_int), Feature)
+        For layer As Integer = Me.Features.Count - 1 To 0 Step -1
+            Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
             Dim FeatRegions As New FeatureRegions
             FeatRegions.ParentFeature = thisFeature
             For j As Integer = 0 To thisFeature.graphPaths.Count - 1
-                Dim f As New Region
-                f.Intersect(thisFeature.graphPaths(j))
-                FeatRegions.Add(f)
+                Dim reg As New Region
+                reg.Intersect(thisFeature.graphPaths(j))
+                FeatRegions.Add(reg)
             Next
             Me.FeatureRegs.Add(FeatRegions)
         Next
@@ -684,14 +684,14 @@ Public Class FlexMapData
     '   Adds a terrain feature if none is found and sets the moveclasses to the default
     '   Called by ResetTerrain_Map
     Public Sub BuildBaseTerrain()
-        Dim derp As New GraphicsPath
-        derp.AddLine(0, 0, CType(Me.Width, Int32), 0)
-        derp.AddLine(CType(Me.Width, Int32), 0, CType(Me.Width, Int32), CType(Me.Height, Int32))
-        derp.AddLine(0, CType(Me.Height, Int32), 0, 0)
-        derp.CloseFigure()
+        Dim basePath As New GraphicsPath
+        basePath.AddLine(0, 0, CType(Me.Width, Int32), 0)
+        basePath.AddLine(CType(Me.Width, Int32), 0, CType(Me.Width, Int32), CType(Me.Height, Int32))
+        basePath.AddLine(0, CType(Me.Height, Int32), 0, 0)
+        basePath.CloseFigure()
         If Me.Features.Count = 0 Then Me.Features.Add(New Feature(New Bitmap(16, 16)))
         Dim baseFeature As Feature = CType(Me.Features(0), Feature)
-        baseFeature.graphPaths.Add(derp)
+        baseFeature.graphPaths.Add(basePath)
 
         '   Define arrays used to determine movement costs for movement types on various terrain
         DefineDefaults()
@@ -795,18 +795,18 @@ Public Class FlexMapData
     End Sub
 
     '
-    '   Calculates the cost for movetyoe1
+    '   Calculates the cost for moveType
     '
     Public Function MovementCost(ByVal pnt1 As Point, ByVal moveType As Int64) As Single
         Dim moveCostToPosition As Single        '         Value between 0-255, 255 being totally impassible
         Dim movecost As Single = 100
         If moveType > 10 Then Return 0        '   Moveclass doesn't exist
-        Dim moveClass As Single
-        BaseCost(pnt1, moveClass)
-        movecost = CType(movecost - movecost * (moveClass * 0.01), Single)       '   Reduce available movement by proportional factor which depends on underlying terrain
-        Dim moveType2 As Int64 = Me.MoveClassAtCoord(pnt1)
-        Dim moveforward As Int16 = CType(Me.MovementValues(CInt(moveType2), CInt(moveType)), Int16)
-        movecost = CType(movecost - movecost * (moveforward * 0.01), Single)
+        Dim baseMoveCost As Single
+        BaseCost(pnt1, baseMoveCost)
+        movecost = CType(movecost - movecost * (baseMoveCost * 0.01), Single)       '   Reduce available movement by proportional factor which depends on underlying terrain
+        Dim moveClass As Int64 = Me.MoveClassAtCoord(pnt1)
+        Dim movementValue As Int16 = CType(Me.MovementValues(CInt(moveClass), CInt(moveType)), Int16)
+        movecost = CType(movecost - movecost * (movementValue * 0.01), Single)
         Return movecost
     End Function
 
