@@ -25,7 +25,6 @@ Public Class DXFPoints
         pth.AddLine(pt1, pt2)
 
         Dim p As New Pen(Color.Salmon, 4)
-        p.Color = Color.Salmon
 
         g.DrawPath(p, pth)
         p.Dispose()
@@ -53,7 +52,6 @@ Public Class DXFPoints
         Next
 
         Dim p As New Pen(Color.Blue, 1)
-        p.Color = Color.Blue
         g.DrawPath(p, pth)
         p.Dispose()
         pth.Dispose()

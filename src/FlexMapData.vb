@@ -260,17 +260,13 @@ Public Class FlexMapData
 
     '   Temporary Badazz implementation of matrix builder for characterizing terrain layout
     Public Function GenerateMovementAllowedMatrixBadazz(Optional ByVal sampleSize As Integer = 3) As Text.StringBuilder
-        Dim mx, my, count As Integer
+        Dim mx, my As Integer
         Dim result As New Text.StringBuilder
         Dim p As Point
         Dim thisFeature As Feature
-        Dim originStart As Long
-        Dim originEnd As Long
-        Dim totalSamples As Integer = CInt((Me.Width / sampleSize) * (Me.Height / sampleSize))
         Dim allFeatureRegions As New FeaturesWithRegions
         Dim FeatRegions As FeatureRegions
         Dim reg As Region
-        originStart = Now.Ticks
         '   Finds all of the features on the map, and converts the graphpaths we use to define feature regions to region objects
         For layer As Integer = Me.Features.Count - 1 To 0 Step -1
             thisFeature = CType(Me.Features(layer), Feature)
@@ -290,19 +286,16 @@ Public Class FlexMapData
         Dim movementCost As Integer
         For mx = 1 To CInt(Me.Width / sampleSize)
             For my = 1 To CInt(Me.Height / sampleSize)
-                count += 1
                 p.X = mx * sampleSize
                 p.Y = my * sampleSize
-                movementCost = 0
                 movementCost = CInt(MovementAllowed(p, 0, allFeatureRegions))
                 result = result.Append(movementCost.ToString & " ")
             Next
         Next
-        originEnd = Now.Ticks
         Return result
     End Function
     Public Function GenerateMovementAllowedMatrix(Optional ByVal sampleSize As Integer = 3) As Text.StringBuilder
-        Dim mx, my, count As Integer
+        Dim mx, my As Integer
         Dim result As New Text.StringBuilder
         Dim p As Point
         Dim originStart As Long
@@ -313,7 +306,6 @@ Public Class FlexMapData
 
             For mx = 1 To CInt(Me.Width / sampleSize)
                 For my = 1 To CInt(Me.Height / sampleSize)
-                    count += 1
                     p.X = mx * sampleSize
                     p.Y = my * sampleSize
                     Dim movementCost As Integer = 0
@@ -362,7 +354,6 @@ Public Class FlexMapData
     '   Returns whether a specified movement type can move at a location
     Public Function MovementAllowed(ByVal location As Point, ByVal MoveType As Short) As Boolean
         Try
-            Dim foundCoveringTerrain As Boolean = False
             Dim bridgeStatus As BridgeType = LocationBridged(location)
             For layer As Int32 = Me.Features.Count - 1 To 0 Step -1
                 Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
@@ -425,7 +416,6 @@ Public Class FlexMapData
     Public Function AllMovementsAllowed(ByVal location As Point) As Int32
         Dim movesAllowed As Int32
         Try
-            Dim foundCoveringTerrain As Boolean = False
             For layer As Int32 = Me.Features.Count - 1 To 0 Step -1
                 Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
                 If Not thisFeature.isCoveringTerrain Then
@@ -546,7 +536,7 @@ Public Class FlexMapData
     End Function
 
     Public Sub SaveMap(ByVal filePath As String)
-        Dim fmd2 As New FlexMapData
+        Dim fmd2 As FlexMapData
         Try
             Kill(filePath)
         Catch
@@ -581,7 +571,7 @@ Public Class FlexMapData
         Dim fs As New System.IO.FileStream(filePath, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite) 
         Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
         bf.Binder = New MapFileBinder
-        Dim newMapVersion As FlexMapData = New FlexMapData
+        Dim newMapVersion As FlexMapData
 
         Try
             newMapVersion = CType(bf.Deserialize(fs), FlexMapData)
@@ -706,7 +696,6 @@ Public Class FlexMapData
                 Optional ByVal HardRender As Boolean = True, Optional ByVal Topographic As Boolean = False)
         '   Cycle through the features in the map, draw them 
         Dim thisBrush As Drawing.Brush
-        Dim pathLayer As Int16
         Try
             RaiseEvent RenderRequest()
             Dim grid As Rectangle = New Rectangle(0, 0, CType(Me.Width, Int32), CType(Me.Height, Int32))
@@ -730,7 +719,6 @@ Public Class FlexMapData
                     '   Iterate from lowest layer of thisFeature to highest, rendering objects defined at this layer
                     If Topographic = False Then
                         If TypeOf thisFeature Is Elevation Then
-                            Dim elv As Int32 = CType(thisFeature, Elevation).ElevationRank * 20
                             thisBrush = New SolidBrush(Color.FromArgb(0, 0, 0, 0))
                         Else
                             thisFeature.texture.MakeTransparent(Color.FromArgb(255, 0, 255))
@@ -748,7 +736,6 @@ Public Class FlexMapData
 
                     If Not thisFeature.graphPaths Is Nothing AndAlso thisFeature.graphPaths.Count > 0 Then
                         For Each path As GraphicsPath In thisFeature.graphPaths
-                            path = CType(thisFeature.graphPaths(CType(pathLayer, Int32)), GraphicsPath)
                             grender.FillPath(thisBrush, path)
                             BaseGraphic.FillPath(thisBrush, path)
 
@@ -762,10 +749,8 @@ Public Class FlexMapData
                                 grender.DrawPath(Pens.BlanchedAlmond, path)
                                 BaseGraphic.DrawPath(Pens.BlanchedAlmond, path)
                             End If
-                            pathLayer += 1
                         Next
                     End If
-                    pathLayer = 0
                 Next
                 If BaseFeatureBorder Then
                     If Me.baseFeatureDefined Then
@@ -798,7 +783,6 @@ Public Class FlexMapData
     '   Calculates the cost for moveType
     '
     Public Function MovementCost(ByVal pnt1 As Point, ByVal moveType As Int64) As Single
-        Dim moveCostToPosition As Single        '         Value between 0-255, 255 being totally impassible
         Dim movecost As Single = 100
         If moveType > 10 Then Return 0        '   Moveclass doesn't exist
         Dim baseMoveCost As Single
@@ -886,7 +870,6 @@ Public Class FlexMapData
     End Sub
 
     Public Function MoveClassAtCoord(ByVal pnt As Point) As Int64
-        Dim foundCoveringTerrain As Boolean = False
         If Me.bFeatureregionsInitialized = False Then
             Me.PopulateFeatureRegions()
             Me.bFeatureregionsInitialized = True
@@ -906,7 +889,6 @@ Public Class FlexMapData
     End Function
 
     Public Function DefenseAtCoord(ByVal pnt As Point) As Int64
-        Dim foundCoveringTerrain As Boolean = False
         For layer As Int32 = Me.Features.Count - 1 To 0 Step -1
             Dim thisFeature As Feature = CType(Me.Features(layer), Feature)
             '   loop through the graphpath of .paths() for each feature.

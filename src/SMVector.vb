@@ -36,10 +36,6 @@ Public Class SMVector
     ''' </summary>
     Public Function VectorAngle(ByVal dx As Double, ByVal dy As Double) As Double
 
-        Dim VectorDistance As Double
-
-        VectorDistance = Distance(dx, dy)
-
         If dx > 0 And dy > 0 Then       'First Quadrant
             Return Math.Atan2(dy, dx)
         ElseIf dx < 0 And dy > 0 Then   'Second Quadrant

@@ -22,7 +22,6 @@ Module fmpUnexpectedExceptionHandler
             Dim strTitle As String = "Unexpected Exception. " & _
                         "Version " & exeVersion.Major & "." & _
                         exeVersion.Minor & "." & Format(exeVersion.Revision, "0000")
-            exeVersion = Nothing
             ' A log that can't be written is passed over, so the message box still shows the error.
             Try
                 ' True appends to the log, and the file is created if it is missing.
