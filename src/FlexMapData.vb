@@ -330,14 +330,14 @@ Public Class FlexMapData
         Try
             Dim blocked As Boolean = False
             Dim movementSection As Boolean = True
-            Dim MovingUnitLocation As New PointF(CType(start.X, Single), CType(start.Y, Single))
+            Dim MovingUnitLocation As New PointF(start.X, start.Y)
             Do While Not (blocked)
                 Dim oVector As New SMVector
 
-                If XYDistance(MovingUnitLocation.X, CType(endP.X, Single), MovingUnitLocation.Y, CType(endP.Y, Single)) <= 5 Then                       '   5 pixels to destination are acceptable
+                If XYDistance(MovingUnitLocation.X, endP.X, MovingUnitLocation.Y, endP.Y) <= 5 Then                       '   5 pixels to destination are acceptable
                     Exit Do
                 End If
-                MovingUnitLocation = oVector.GeneratePtOnVector(MovingUnitLocation, New PointF(CType(endP.X, Single), CType(endP.Y, Single)), 3)        '   atm set for 3 pixels
+                MovingUnitLocation = oVector.GeneratePtOnVector(MovingUnitLocation, New PointF(endP.X, endP.Y), 3)        '   atm set for 3 pixels
                 movementSection = MovementAllowed(New Point(CType(MovingUnitLocation.X, Int32), CType(MovingUnitLocation.Y, Int32)), CType(moveType, Short))
                 If movementSection = False Then
                     blocked = True
@@ -365,7 +365,7 @@ Public Class FlexMapData
                             reg.Intersect(thisFeature.graphPaths(i))
                             If reg.IsVisible(CType(location.X, Single), CType(location.Y, Single)) Then
                                 Dim moveClass As Int32 = thisFeature.moveClass
-                                If Me.MovementValues(moveClass, CType(MoveType, Int32)) <> IMPASSABLEVALUE Then
+                                If Me.MovementValues(moveClass, MoveType) <> IMPASSABLEVALUE Then
                                     Return True                                                         '   If the respective value in the MovementValues array is  "impassable value" the movement isn't allowed
                                 Else                                                                    '   Otherwise, .... 
                                     If bridgeStatus = BridgeType.noBridge OrElse bridgeStatus = BridgeType.Destroyed Then
@@ -506,9 +506,9 @@ Public Class FlexMapData
             If baseFeature.graphPaths.Count > 0 Then
                 Dim basePath As GraphicsPath = CType(baseFeature.graphPaths(0), GraphicsPath)
                 basePath.Reset()
-                basePath.AddLine(0, 0, CType(Me.Width, Int32), 0)
-                basePath.AddLine(CType(Me.Width, Int32), 0, CType(Me.Width, Int32), CType(Me.Height, Int32))
-                basePath.AddLine(CType(Me.Width, Int32), CType(Me.Height, Int32), 0, CType(Me.Height, Int32))
+                basePath.AddLine(0, 0, Me.Width, 0)
+                basePath.AddLine(Me.Width, 0, Me.Width, Me.Height)
+                basePath.AddLine(Me.Width, Me.Height, 0, Me.Height)
                 basePath.CloseAllFigures()
             End If
         End If
@@ -675,9 +675,9 @@ Public Class FlexMapData
     '   Called by ResetTerrain_Map
     Public Sub BuildBaseTerrain()
         Dim basePath As New GraphicsPath
-        basePath.AddLine(0, 0, CType(Me.Width, Int32), 0)
-        basePath.AddLine(CType(Me.Width, Int32), 0, CType(Me.Width, Int32), CType(Me.Height, Int32))
-        basePath.AddLine(0, CType(Me.Height, Int32), 0, 0)
+        basePath.AddLine(0, 0, Me.Width, 0)
+        basePath.AddLine(Me.Width, 0, Me.Width, Me.Height)
+        basePath.AddLine(0, Me.Height, 0, 0)
         basePath.CloseFigure()
         If Me.Features.Count = 0 Then Me.Features.Add(New Feature(New Bitmap(16, 16)))
         Dim baseFeature As Feature = CType(Me.Features(0), Feature)
@@ -698,7 +698,7 @@ Public Class FlexMapData
         Dim thisBrush As Drawing.Brush
         Try
             RaiseEvent RenderRequest()
-            Dim grid As Rectangle = New Rectangle(0, 0, CType(Me.Width, Int32), CType(Me.Height, Int32))
+            Dim grid As Rectangle = New Rectangle(0, 0, Me.Width, Me.Height)
             Dim gridReg As New Region(grid)
 
             grender.SetClip(gridReg, CombineMode.Intersect)
@@ -712,7 +712,7 @@ Public Class FlexMapData
 
             If HardRender Then
                 If Me.BaseBMP Is Nothing Then
-                    Me.BaseBMP = New Bitmap(CType(Me.Width, Integer), CType(Me.Height, Integer))
+                    Me.BaseBMP = New Bitmap(Me.Width, Me.Height)
                 End If
                 Dim BaseGraphic As Graphics = Graphics.FromImage(Me.BaseBMP)
                 For Each thisFeature As Feature In Me.Features
@@ -742,7 +742,7 @@ Public Class FlexMapData
 
                             '   If this feature defines elevation, then draw the outline for it in addition to the fill
                             If TypeOf thisFeature Is Elevation Then
-                                Dim edgePen As New Pen(Color.Blue, CType(6 - CType(thisFeature, Elevation).ElevationRank, Single))
+                                Dim edgePen As New Pen(Color.Blue, 6 - CType(thisFeature, Elevation).ElevationRank)
                                 grender.DrawPath(edgePen, path)
                                 edgePen.Dispose()
                             ElseIf showBoundaries Then
@@ -754,7 +754,7 @@ Public Class FlexMapData
                 Next
                 If BaseFeatureBorder Then
                     If Me.baseFeatureDefined Then
-                        Dim baseRect As New Rectangle(0, 0, CType(Me.Width, Int32), CType(Me.Height, Int32))
+                        Dim baseRect As New Rectangle(0, 0, Me.Width, Me.Height)
                         Dim edgePen As New Pen(Color.Red)
                         edgePen.Width = 3
                         grender.DrawRectangle(edgePen, baseRect)
@@ -789,7 +789,7 @@ Public Class FlexMapData
         BaseCost(pnt1, baseMoveCost)
         movecost = CType(movecost - movecost * (baseMoveCost * 0.01), Single)       '   Reduce available movement by proportional factor which depends on underlying terrain
         Dim moveClass As Int64 = Me.MoveClassAtCoord(pnt1)
-        Dim movementValue As Int16 = CType(Me.MovementValues(CInt(moveClass), CInt(moveType)), Int16)
+        Dim movementValue As Int16 = Me.MovementValues(CInt(moveClass), CInt(moveType))
         movecost = CType(movecost - movecost * (movementValue * 0.01), Single)
         Return movecost
     End Function
@@ -853,7 +853,7 @@ Public Class FlexMapData
                             End If
                         Else
                             '   if the feature is not covering terrain, get its movement modifier, defense and LOS
-                            MoveModifier = CType(Me.MovementValues(CInt(thisFeature.moveClass), CInt(moveType)) / 100, Single)
+                            MoveModifier = CType(Me.MovementValues(thisFeature.moveClass, moveType) / 100, Single)
                             def = thisFeature.defensive
                             los = thisFeature.LOS
                             '   add the base LOS
@@ -955,7 +955,7 @@ Public Class FlexMapData
                             foundCoveringTerrain = True
                         End If
                     Else
-                        TotalBaseCost = CType(fReg.ParentFeature.LOS, Single)
+                        TotalBaseCost = fReg.ParentFeature.LOS
                         baseTerrainFound = True
                         Exit For
                     End If
