@@ -310,14 +310,14 @@ Public Class FlexMapData
                     p.Y = my * sampleSize
                     Dim movementCost As Integer = 0
                     Dim movementtype As Integer = 0
-                    For movementtype = 0 To 10
+                    For movementtype = 0 To MAXMOVEMENTTYPES
                         If MovementAllowed(p, CShort(movementtype)) Then movementCost += CInt(Math.Pow(2, movementtype))
                     Next
                     result = result.Append(movementCost.ToString & " ")
                 Next
             Next
             originEnd = Now.Ticks
-            MessageBox.Show(CStr(Math.Round((originEnd - originStart) / 10000000, 2)) & " seconds to complete.")
+            MessageBox.Show(CStr(Math.Round((originEnd - originStart) / TimeSpan.TicksPerSecond, 2)) & " seconds to complete.")
             Return result
         Catch ex2 As System.Exception
             fmpUnexpectedExceptionHandler.HandleException("FlexMapData.GenerateMovementAllowedMatrix", ex2)
@@ -396,7 +396,7 @@ Public Class FlexMapData
                 For Each reg As Drawing.Region In featRegions
                     If reg.IsVisible(location) Then
                         Dim moveClass As Int32 = featRegions.ParentFeature.moveClass
-                        For moveType = 0 To 10
+                        For moveType = 0 To MAXMOVEMENTTYPES
                             If Me.MovementValues(moveClass, moveType) <> IMPASSABLEVALUE Then
                                 If moveType = 0 Then
                                     movesAllowed += 1
@@ -425,7 +425,7 @@ Public Class FlexMapData
                         reg.Intersect(thisFeature.graphPaths(i))
                         If reg.IsVisible(CType(location.X, Single), CType(location.Y, Single)) Then
                             Dim moveClass As Int32 = thisFeature.moveClass
-                            For moveType As Int32 = 0 To 10
+                            For moveType As Int32 = 0 To MAXMOVEMENTTYPES
                                 If Me.MovementValues(moveClass, moveType) <> IMPASSABLEVALUE Then
                                     If moveType = 0 Then
                                         movesAllowed += 1
@@ -721,7 +721,7 @@ Public Class FlexMapData
                         If TypeOf thisFeature Is Elevation Then
                             thisBrush = New SolidBrush(Color.FromArgb(0, 0, 0, 0))
                         Else
-                            thisFeature.texture.MakeTransparent(Color.FromArgb(255, 0, 255))
+                            thisFeature.texture.MakeTransparent(Color.Magenta)
                             thisBrush = New TextureBrush(thisFeature.texture)
                         End If
                     Else
@@ -729,7 +729,7 @@ Public Class FlexMapData
                             Dim elv As Int32 = CType(thisFeature, Elevation).ElevationRank * 20
                             thisBrush = New SolidBrush(Color.FromArgb(60, elv, elv, elv))
                         Else
-                            thisFeature.texture.MakeTransparent(Color.FromArgb(255, 0, 255))
+                            thisFeature.texture.MakeTransparent(Color.Magenta)
                             thisBrush = New TextureBrush(thisFeature.texture)
                         End If
                     End If
@@ -784,7 +784,7 @@ Public Class FlexMapData
     '
     Public Function MovementCost(ByVal pnt1 As Point, ByVal moveType As Int64) As Single
         Dim movecost As Single = 100
-        If moveType > 10 Then Return 0        '   Moveclass doesn't exist
+        If moveType > MAXMOVEMENTTYPES Then Return 0        '   Movement type doesn't exist
         Dim baseMoveCost As Single
         BaseCost(pnt1, baseMoveCost)
         movecost = CType(movecost - movecost * (baseMoveCost * 0.01), Single)       '   Reduce available movement by proportional factor which depends on underlying terrain
