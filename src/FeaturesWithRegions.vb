@@ -6,8 +6,6 @@ Option Strict On
 Public Class FeaturesWithRegions
     Inherits System.Collections.CollectionBase
 
-    '--- === Public ===
-
     Public Sub New()
     End Sub
 

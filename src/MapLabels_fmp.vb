@@ -1,8 +1,6 @@
 Public Class MapLabels_fmp
     Inherits System.Collections.CollectionBase
 
-    '--- === Public ===
-
     Public Sub New()
     End Sub
 

@@ -67,7 +67,7 @@ Public Class SMVector
         Dim OffSet_x, OffSet_y As Double
         Dim NewPoint As PointF
 
-        '   Step 1:    Generate new point on polyline
+        '   Generate new point on polyline
 
         deltaX = EndPt.X - StPt.X
         deltaY = EndPt.Y - StPt.Y
